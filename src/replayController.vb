@@ -102,7 +102,7 @@ Public Class replayController
             sqlParams(3) = New SqlParameter("ErrorCount", ErrorCount)
             sqlParams(4) = New SqlParameter("Threads", My.Settings.Threads)
             sqlParams(5) = New SqlParameter("TotalTimeSecs", TickCount / 1000)
-            sqlParams(6) = New SqlParameter("AvgQueryTimeSecs", (QueryCount * 1000 / TickCount * My.Settings.Threads))
+            sqlParams(6) = New SqlParameter("AvgQueryTimeSecs", (TickCount / QueryCount * My.Settings.Threads) / 1000)
             SqlHelper.ExcecuteNonQuery(cmdText, sqlParams)
         End If
     End Sub
