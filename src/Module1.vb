@@ -206,9 +206,11 @@ Friend Class Module1
         Thread.Sleep(50)
     End Sub
 
-    Private Shared Sub CreateErrorLog()
+    Friend Shared Sub CreateErrorLog()
         Dim LogFile = AppDomain.CurrentDomain.BaseDirectory()
-        ' Output from My.Application.Log goes to the executable's folder.
+        ' Output from My.Application.Log goes to the executable's folder. My.Application is one
+        ' instance per thread, so each worker thread calls this too.
+        My.Application.Log.DefaultFileLogWriter.Location = Logging.LogFileLocation.Custom
         My.Application.Log.DefaultFileLogWriter.CustomLocation = LogFile
     End Sub
 

@@ -30,6 +30,7 @@ Public Class Worker
             NumberOfThreads += 1
         End SyncLock
 
+        Module1.CreateErrorLog()
         mdx.Connect()
         ' Get SQL connection
         ' Get the RunID and thread configuration (calculating and thread counter)
