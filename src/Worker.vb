@@ -19,6 +19,7 @@ Public Class Worker
         Dim TextData As String = ""
         Dim RequestParameters As String = ""
         Dim Duration As Integer = 0
+        Dim StartTick As Integer
         Dim RunID As Integer = replayController.RunID
         Dim CalculateHash As Boolean = (My.Settings.CalculateHash <> 0)
         Dim Hash As String = ""
@@ -39,24 +40,27 @@ Public Class Worker
         ' Get the original statement
         Dim ContinueLooping As Boolean = True
 
-        ' ContinueLooping is never set False, so only this bound on the shared query counter ends
-        ' the loop.
-        Do While ContinueLooping And (replayController.QueryID <= My.Settings.MaxQueryCount - 1)
-            QueryID = replayController.IncrementQueryID
+        ' ContinueLooping is never set False, so only the bound on the shared query counter ends
+        ' the loop. It is checked under the lock with the increment, so no ID past it is taken.
+        Do While ContinueLooping
+            SyncLock (objMyLock)
+                If replayController.QueryID > My.Settings.MaxQueryCount - 1 Then Exit Do
+                QueryID = replayController.IncrementQueryID
+            End SyncLock
             ' Reset for each query so a failure never logs the hash or cell count of the previous
             ' one.
             Hash = ""
             CellCount = 0
             Try
                 LoopCount += 1
-                Duration = Environment.TickCount()
+                StartTick = Environment.TickCount()
                 getNextQuery(con, QueryID, TextData, RequestParameters)
                 If (My.Settings.CalculateHash <> 0) Then
                     mdx.ExecuteMDXwithChecksum(TextData, RequestParameters, Hash, CellCount)
                 Else
                     mdx.ExecuteMDX(TextData, RequestParameters)
                 End If
-                Duration = Environment.TickCount - Duration
+                Duration = Environment.TickCount - StartTick
                 If My.Settings.LogResults Then
                     If Len(Hash) = 0 Then
                         Hash = ""
@@ -75,19 +79,22 @@ Public Class Worker
                 replayController.IncrementCompletedQueryCount()
 
             Catch ex As Exception
-                ' A failure during fetch or execution leaves the start tick in Duration, so this
-                ' gives the time spent up to the failure.
-                Duration = Environment.TickCount() - Duration
+                ' The time spent up to the failure.
+                Duration = Environment.TickCount() - StartTick
                 replayController.IncrementError()
-                My.Application.Log.DefaultFileLogWriter.WriteLine(String.Format("Error in Query {0}", QueryID))
-                If Not IsNothing(MdxHelper.errLastMdxQuery) Then
-                    My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastMdxQuery.ToString())
-                End If
-                If Not IsNothing(MdxHelper.errLastParameters) Then
-                    My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastParameters)
-                End If
-                My.Application.Log.DefaultFileLogWriter.Write(ex.ToString())
-                My.Application.Log.DefaultFileLogWriter.Flush()
+                ' Each thread has a log writer of its own on the same file, so one writes at a
+                ' time and closes the file again.
+                SyncLock (objMyLock)
+                    My.Application.Log.DefaultFileLogWriter.WriteLine(String.Format("Error in Query {0}", QueryID))
+                    If Not IsNothing(MdxHelper.errLastMdxQuery) Then
+                        My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastMdxQuery.ToString())
+                    End If
+                    If Not IsNothing(MdxHelper.errLastParameters) Then
+                        My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastParameters)
+                    End If
+                    My.Application.Log.DefaultFileLogWriter.Write(ex.ToString())
+                    My.Application.Log.DefaultFileLogWriter.Close()
+                End SyncLock
                 If My.Settings.LogResults Then
                     SqlHelper.ExcecuteNonQuery("usp_runlog_query",
                         New SqlParameter("RunID", RunID),

@@ -49,10 +49,7 @@ Public Class replayController
 
     'Increment Queue Id and return ID
     Public Shared Function IncrementQueryID() As Integer
-        ' The value returned is read after the increment and can differ from the one this call
-        ' produced.
-        Interlocked.Increment(QueryID)
-        Return QueryID
+        Return Interlocked.Increment(QueryID)
     End Function
 
     Public Shared Function CountQueries() As Integer

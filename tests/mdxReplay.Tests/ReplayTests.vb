@@ -46,6 +46,10 @@ Public Class ReplayTests
         Dim output As String = tool.RunTool("-t 1 -l", "MaxQueryCount=4").Item1
         Assert.Contains("Query Progress 4/4", output)
         Assert.Equal(4, tool.QueryLog(tool.RunIDOf(output)).Length)
+        ' Many threads reach the bound together; none takes an ID past it.
+        output = tool.RunTool("-t 64 -l", "MaxQueryCount=1").Item1
+        Assert.Contains("Query Progress 1/1", output)
+        Assert.Equal({1}, tool.QueryLog(tool.RunIDOf(output)).Select(Function(r) CInt(r("QueryID"))))
     End Sub
 
     <Fact>
@@ -73,12 +77,13 @@ Public Class ReplayTests
     <Fact>
     Public Sub FailedQueryIsCountedLoggedAndWrittenToTheErrorLog()
         Dim result As Tuple(Of String, String) = tool.RunTool("-t 2 -l", "sqlTable=FailQueue")
-        Assert.Contains("Query Progress 2/3. Errors 1", result.Item1)
+        Assert.Contains("Query Progress 1/4. Errors 3", result.Item1)
         Dim log As DataRow() = tool.QueryLog(tool.RunIDOf(result.Item1))
         Assert.Contains("The statement is empty", log(1)("ErrorMessage").ToString)
         Assert.True(IsDBNull(log(0)("ErrorMessage")))
         Dim errorLog As String = File.ReadAllText(Path.Combine(result.Item2, "mdxReplay.log"))
         Assert.Contains("Error in Query 2", errorLog)
+        Assert.Contains("Error in Query 4", errorLog)
         Assert.Contains("AdomdErrorResponseException", errorLog)
     End Sub
 

@@ -1,8 +1,8 @@
--- Queue tables for the tests: one with a statement that the server refuses, one without
+-- Queue tables for the tests: one with statements that the server refuses, one without
 -- RequestParameters, and one whose first captured parameter differs from the Parameters table.
 CREATE TABLE FailQueue (QueryID int IDENTITY(1,1) PRIMARY KEY, TextData nvarchar(max) NULL, RequestParameters nvarchar(max) NULL)
 GO
-INSERT INTO FailQueue (TextData, RequestParameters) VALUES (N'SELECT FROM [Adventure Works]', N''), (N'', N''), (N'SELECT FROM [Adventure Works]', N'')
+INSERT INTO FailQueue (TextData, RequestParameters) VALUES (N'SELECT FROM [Adventure Works]', N''), (N'', N''), (N'', N''), (N'', N'')
 GO
 CREATE TABLE NoParams (QueryID int IDENTITY(1,1) PRIMARY KEY, TextData nvarchar(max) NULL)
 GO
