@@ -198,7 +198,6 @@ Friend Class Module1
     End Function
 
     Public Shared Sub ShowProgress()
-        Dim ShowResults As Boolean = True
         ' Moves to column 0 of the current row so each call overwrites the previous progress line.
         Dim iTop = Console.CursorTop
         Console.SetCursorPosition(0, iTop)
@@ -207,11 +206,10 @@ Friend Class Module1
     End Sub
 
     Friend Shared Sub CreateErrorLog()
-        Dim LogFile = AppDomain.CurrentDomain.BaseDirectory()
         ' Output from My.Application.Log goes to the executable's folder. My.Application is one
         ' instance per thread, so each worker thread calls this too.
         My.Application.Log.DefaultFileLogWriter.Location = Logging.LogFileLocation.Custom
-        My.Application.Log.DefaultFileLogWriter.CustomLocation = LogFile
+        My.Application.Log.DefaultFileLogWriter.CustomLocation = AppDomain.CurrentDomain.BaseDirectory()
     End Sub
 
 End Class

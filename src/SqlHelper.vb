@@ -79,9 +79,7 @@ Public Class SqlHelper
 
     ' Method for executing in the current context of a connection
     Public Shared Function ExcecuteDataSet(ByVal con As SqlConnection, ByVal cmdText As String, ByVal ParamArray Parameters() As SqlParameter) As DataSet
-        Dim CloseConnection As Boolean
         Dim oDataSet As New DataSet("DataSet")
-        CloseConnection = True
         ' Open connection if closed
         If con.State = ConnectionState.Closed Then con.Open()
         ' Execute method

@@ -14,7 +14,6 @@ Public Class Worker
     Public Sub mdxWorker()
         ' Ensure that thread counter is increased
         Dim QueryID As Integer
-        Dim LoopCount As Integer
         Dim con As New SqlConnection(My.Settings.sqlConnectionString)
         Dim TextData As String = ""
         Dim RequestParameters As String = ""
@@ -52,10 +51,9 @@ Public Class Worker
             Hash = ""
             CellCount = 0
             Try
-                LoopCount += 1
                 StartTick = Environment.TickCount()
                 getNextQuery(con, QueryID, TextData, RequestParameters)
-                If (My.Settings.CalculateHash <> 0) Then
+                If CalculateHash Then
                     mdx.ExecuteMDXwithChecksum(TextData, RequestParameters, Hash, CellCount)
                 Else
                     mdx.ExecuteMDX(TextData, RequestParameters)
