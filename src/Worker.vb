@@ -12,7 +12,6 @@ Public Class Worker
     End Sub
 
     Public Sub mdxWorker()
-        ' Ensure that thread counter is increased
         Dim QueryID As Integer
         Dim con As New SqlConnection(My.Settings.sqlConnectionString)
         Dim TextData As String = ""
@@ -32,11 +31,6 @@ Public Class Worker
 
         Module1.CreateErrorLog()
         mdx.Connect()
-        ' Get SQL connection
-        ' Get the RunID and thread configuration (calculating and thread counter)
-
-        ' Get the next query ID from the case buffer
-        ' Get the original statement
         Dim ContinueLooping As Boolean = True
 
         ' ContinueLooping is never set False, so only the bound on the shared query counter ends
@@ -111,7 +105,6 @@ Public Class Worker
         con.Close()
         con.Dispose()
         mdx.DisConnect()
-        ' decrement the thread counter
     End Sub
 
     Public Sub getNextQuery(con As SqlClient.SqlConnection, QueryID As Integer, ByRef TextData As String, ByRef RequestParameters As String)
