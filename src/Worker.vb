@@ -57,10 +57,6 @@ Public Class Worker
                     If Len(Hash) = 0 Then
                         Hash = ""
                     End If
-
-                    If CellCount = 0 Then
-                        CellCount = 0
-                    End If
                     SqlHelper.ExcecuteNonQuery("usp_runlog_query",
                         New SqlParameter("RunID", RunID),
                         New SqlParameter("QueryID", QueryID),
