@@ -75,7 +75,7 @@ Public Class Worker
                 SyncLock (objMyLock)
                     My.Application.Log.DefaultFileLogWriter.WriteLine(String.Format("Error in Query {0}", QueryID))
                     If Not IsNothing(MdxHelper.errLastMdxQuery) Then
-                        My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastMdxQuery.ToString())
+                        My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastMdxQuery)
                     End If
                     If Not IsNothing(MdxHelper.errLastParameters) Then
                         My.Application.Log.DefaultFileLogWriter.Write(MdxHelper.errLastParameters)
